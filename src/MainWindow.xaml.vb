@@ -95,8 +95,8 @@ Partial Public Class MainWindow
 
             End If
 
-            ' A result with fewer than two facets leaves the previous model in STL unchanged.
-            If Not d Is Nothing AndAlso d.Length > 1 Then
+            ' A result with no facet leaves the previous model in STL unchanged.
+            If Not d Is Nothing AndAlso d.Length > 0 Then
 
                 ' Normals from the file are discarded and rebuilt from the vertex order.
                 STL = ComputeNormals(d)
@@ -159,6 +159,33 @@ Partial Public Class MainWindow
 
                 MsgBox("Done")
             End If
+
+        Catch ex As Exception
+            MsgBox("Error: " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub ToolScale() Handles mnuScale.Click
+        Dim s As String
+        Dim factor As Double
+        Dim m As Matrix3D
+        Dim n As Integer
+
+        If STL Is Nothing Then Exit Sub
+
+        s = InputBox("Scale factor:", "Scale", "1")
+
+        Try
+            factor = Double.Parse(s)
+
+            m = New Matrix3D
+            m.Scale(New Vector3D(factor, factor, factor))
+            For n = 0 To STL.Length - 1
+                ' Transforms the three corners in place.
+                m.Transform(STL(n).P)
+            Next
+
+            ShowSTL()
 
         Catch ex As Exception
             MsgBox("Error: " & ex.Message)
@@ -265,6 +292,47 @@ Partial Public Class MainWindow
         ReDim Preserve d(facetCount)
 
         n = d.Length
+        Return d
+    End Function
+
+    Private Function LoadBinSTL(ByRef FileName As String) As STLData()
+        Dim r As BinaryReader
+        Dim d() As STLData
+        Dim facetCount As Integer
+        Dim n, j As Integer
+        Dim v(11) As Single
+
+        r = New BinaryReader(File.OpenRead(FileName))
+
+        Try
+            ' 80-byte header, then the little-endian facet count.
+            r.ReadBytes(80)
+            facetCount = IntFromChars(r.ReadBytes(4))
+
+            ReDim d(facetCount - 1)
+            For n = 0 To facetCount - 1
+                ' Twelve singles: the normal, then corners 1, 2 and 3; a short file throws here.
+                For j = 0 To 11
+                    v(j) = ConvertHexToSingle(r.ReadBytes(4))
+                Next
+                r.ReadBytes(2) 'Attribute
+
+                With d(n)
+                    ReDim .P(2)
+                    ReDim .Normal(2)
+                    .Normal(0) = New Vector3D(v(0), v(1), v(2))
+                    .Normal(1) = .Normal(0)
+                    .Normal(2) = .Normal(0)
+                    .P(0) = New Point3D(v(3), v(4), v(5))
+                    .P(1) = New Point3D(v(6), v(7), v(8))
+                    .P(2) = New Point3D(v(9), v(10), v(11))
+                End With
+            Next
+
+        Finally
+            r.Close()
+        End Try
+
         Return d
     End Function
 
@@ -438,11 +506,9 @@ Partial Public Class MainWindow
         'Create a new viewport based on the user viewport dimensions
         Dim view3d As New Viewport3D
 
-        ' view3d is the on-screen V3D itself, so the live viewport keeps this fixed Width and
-        ' Height afterwards.
+        ' view3d is the on-screen V3D itself, rendered at its current size; no Width or Height
+        ' is set, so it keeps following the window.
         view3d = V3D
-        view3d.Width = w
-        view3d.Height = h
 
         'Measure and Arrange Viewport
         view3d.Measure(New Size(w, h))
@@ -646,6 +712,27 @@ Partial Public Class MainWindow
 
     End Sub
 
+    Private Function CenterRotation(ByRef boxMax As Point3D, ByRef boxMin As Point3D) As Point3D
+        Dim i, j As Integer
+        Dim p As Point3D
+
+        ' The box around every corner of STL, also kept in DataMax and DataMin.
+        boxMin = STL(0).P(0)
+        boxMax = STL(0).P(0)
+        For i = 0 To STL.Length - 1
+            For j = 0 To 2
+                p = STL(i).P(j)
+                boxMin = New Point3D(Math.Min(boxMin.X, p.X), Math.Min(boxMin.Y, p.Y), Math.Min(boxMin.Z, p.Z))
+                boxMax = New Point3D(Math.Max(boxMax.X, p.X), Math.Max(boxMax.Y, p.Y), Math.Max(boxMax.Z, p.Z))
+            Next
+        Next
+
+        DataMax = boxMax
+        DataMin = boxMin
+
+        Return New Point3D((boxMax.X + boxMin.X) / 2, (boxMax.Y + boxMin.Y) / 2, (boxMax.Z + boxMin.Z) / 2)
+    End Function
+
     Private Sub SetLights()
 
         Dim d1, d2, d3, d4, d5, d6, d7, d8 As DirectionalLight
@@ -772,6 +859,26 @@ Partial Public Class MainWindow
         ztranstransform.Children.Add(Camera3D.Transform)
         Camera3D.Transform = ztranstransform
         Cursor = Nothing
+    End Sub
+
+    Private Sub Button_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles Track3DElement.MouseDown
+        Dim p0 As Point
+
+        ' Left rotates, middle dollies, right pans; any other button starts no drag.
+        Select Case e.ChangedButton
+            Case MouseButton.Left
+                mDown = 1
+            Case MouseButton.Middle
+                mDown = 2
+            Case MouseButton.Right
+                mDown = 3
+            Case Else
+                Exit Sub
+        End Select
+
+        ' The same coordinates as Track3D_MouseMove, so the first move starts from the press.
+        p0 = e.GetPosition(Track3DElement)
+        mLastPos = New Point(p0.X - Track3DElement.ActualWidth / 2, Track3DElement.ActualHeight / 2 - p0.Y)
     End Sub
 
     Private Sub Button_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles Track3DElement.MouseUp
