@@ -441,20 +441,20 @@ Partial Public Class MainWindow
             'Facet
             v = STL(i).Normal(0)
             byteSng = BitConverter.GetBytes(CSng(v.X))
-            w.Write(Encoding.Default.GetString(byteSng))
+            w.Write(SysEncoding.GetString(byteSng))
             byteSng = BitConverter.GetBytes(CSng(v.Y))
-            w.Write(Encoding.Default.GetString(byteSng))
+            w.Write(SysEncoding.GetString(byteSng))
             byteSng = BitConverter.GetBytes(CSng(v.Z))
-            w.Write(Encoding.Default.GetString(byteSng))
+            w.Write(SysEncoding.GetString(byteSng))
 
             'Points
             For j = 0 To 2
                 byteSng = BitConverter.GetBytes(CSng(STL(i).P(j).X))
-                w.Write(Encoding.Default.GetChars(byteSng))
+                w.Write(SysEncoding.GetChars(byteSng))
                 byteSng = BitConverter.GetBytes(CSng(STL(i).P(j).Y))
-                w.Write(Encoding.Default.GetChars(byteSng))
+                w.Write(SysEncoding.GetChars(byteSng))
                 byteSng = BitConverter.GetBytes(CSng(STL(i).P(j).Z))
-                w.Write(Encoding.Default.GetChars(byteSng))
+                w.Write(SysEncoding.GetChars(byteSng))
             Next
             ' Two zero characters fill the 2-byte attribute field of each facet.
             w.Write(ControlChars.NullChar & ControlChars.NullChar)
@@ -1015,7 +1015,7 @@ Partial Public Class MainWindow
                     ' The tumble axis lies perpendicular to the drag on screen.
                     anglez = New Vector3D(-adelta, delta, 0)
                     axis = Vector3D.Multiply(anglez, m)
-                    If axis.X = 0 AndAlso axis.Y = 0 AndAlso axis.Y = 0 Then Exit Sub
+                    If axis.X = 0 AndAlso axis.Y = 0 AndAlso axis.Z = 0 Then Exit Sub
                     Dim q As New Quaternion(axis, -r * 180 / (Math.PI))
                     Dim qr As New QuaternionRotation3D(q)
 
@@ -1030,10 +1030,11 @@ Partial Public Class MainWindow
             Dim cm As Vector3D = Point3D.Subtract(mCenter, Camera3D.Position)
             ' WPF's FieldOfView is horizontal, so proj is half the visible width at the rotation
             ' center's distance; a drag across the full viewport width moves the camera by 2 *
-            ' proj, keeping the model under the cursor.
+            ' proj, keeping the model under the cursor. Pixels are square, so a vertical drag
+            ' takes the same step per pixel.
             Dim proj As Double = cm.Length * Math.Tan(Camera3D.FieldOfView / 360 * Math.PI)
             Dim vright As Vector3D = Vector3D.CrossProduct(cm, Camera3D.UpDirection)
-            Dim vector As Vector3D = (-2 * adelta / Track3DElement.ActualHeight) * proj * Camera3D.UpDirection - (2 * delta / Track3DElement.ActualWidth) * proj * vright / vright.Length
+            Dim vector As Vector3D = (-2 * adelta / Track3DElement.ActualWidth) * proj * Camera3D.UpDirection - (2 * delta / Track3DElement.ActualWidth) * proj * vright / vright.Length
 
             t3d.Children.Add(New TranslateTransform3D(vector))
             t3d.Children.Add(Camera3D.Transform)
@@ -1162,7 +1163,7 @@ Partial Public Class MainWindow
         Dim s As String = ""
         Dim n As Integer
         For n = 0 To Bytes.Length - 1
-            s &= Chr(Bytes(n))
+            s &= SysEncoding.GetString(Bytes, n, 1)
         Next
         Return s
     End Function
