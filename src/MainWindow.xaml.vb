@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Threading
 Imports System.Globalization
-Imports System.io
+Imports System.IO
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
     Private Sub SaveASTL(ByRef FileName As String)
         Dim TriangleCount As Integer ' Tracks how many triangles we have written
         ' Number of decimal places values are rounded to before formatting.
-        Dim VertexCount As Integer = 6
+        Dim DecimalPlaces As Integer = 6
         Dim w As StreamWriter
         Dim i, j As Integer
         Dim x, y, z As Double
@@ -363,9 +363,9 @@ Partial Public Class MainWindow
             'Facet
             v = STL(i).Normal(0)
 
-            x = Math.Round(v.X, VertexCount)
-            y = Math.Round(v.Y, VertexCount)
-            z = Math.Round(v.Z, VertexCount)
+            x = Math.Round(v.X, DecimalPlaces)
+            y = Math.Round(v.Y, DecimalPlaces)
+            z = Math.Round(v.Z, DecimalPlaces)
 
             ' Positive values get one more mantissa digit than negative ones so both have the same
             ' width: 1.5 gives "1.5000000e+000" and -1.5 gives "-1.500000e+000", 14 characters
@@ -380,9 +380,9 @@ Partial Public Class MainWindow
             w.WriteLine("    outer loop")
             'Vertices
             For j = 0 To 2
-                x = Math.Round(STL(i).P(j).X, VertexCount)
-                y = Math.Round(STL(i).P(j).Y, VertexCount)
-                z = Math.Round(STL(i).P(j).Z, VertexCount)
+                x = Math.Round(STL(i).P(j).X, DecimalPlaces)
+                y = Math.Round(STL(i).P(j).Y, DecimalPlaces)
+                z = Math.Round(STL(i).P(j).Z, DecimalPlaces)
 
                 If x >= 0 Then sx = Format(x, "0.0000000e+000") Else sx = Format(x, "0.000000e+000")
                 If y >= 0 Then sy = Format(y, "0.0000000e+000") Else sy = Format(y, "0.000000e+000")
@@ -824,7 +824,7 @@ Partial Public Class MainWindow
     Private Function CreateMaterial() As MaterialGroup
         Dim ColorDefault As Color = Colors.Gray
         Dim Brush As New SolidColorBrush(ColorDefault)
-        Dim BrushEmisx As New SolidColorBrush(Colors.White)
+        Dim BrushEmis As New SolidColorBrush(Colors.White)
         Dim MatDif As DiffuseMaterial
         Dim MatEmis As EmissiveMaterial
         Dim MatSpe As SpecularMaterial
@@ -833,10 +833,10 @@ Partial Public Class MainWindow
         Brush.Opacity = 1
         ' Faint white emission keeps faces turned away from every light from rendering black; the
         ' same brush keeps highlights faint.
-        BrushEmisx.Opacity = 0.1F
-        MatEmis = New EmissiveMaterial(BrushEmisx)
+        BrushEmis.Opacity = 0.1F
+        MatEmis = New EmissiveMaterial(BrushEmis)
         MatDif = New DiffuseMaterial(Brush)
-        MatSpe = New SpecularMaterial(BrushEmisx, 20)
+        MatSpe = New SpecularMaterial(BrushEmis, 20)
         MatG.Children.Add(MatEmis)
         MatG.Children.Add(MatDif)
         MatG.Children.Add(MatSpe)
@@ -893,7 +893,7 @@ Partial Public Class MainWindow
         Dim phi As Double
         Dim t3dgroup As Transform3DGroup
         Dim axis As Vector3D
-        Dim anglez As Vector3D
+        Dim viewAxis As Vector3D
         Dim cTrack As Boolean
 
 
@@ -987,10 +987,10 @@ Partial Public Class MainWindow
                         End If
                     End If
 
-                    anglez = New Vector3D(0, 0, 1)
+                    viewAxis = New Vector3D(0, 0, 1)
                     ' World Z carried through the camera transform, which is the view axis because
                     ' SetCenter points the camera along -Z.
-                    axis = Vector3D.Multiply(anglez, m)
+                    axis = Vector3D.Multiply(viewAxis, m)
 
                     If cTrack Then
                         Dim q As New Quaternion(axis, r * 180 / (Math.PI))
@@ -1013,8 +1013,8 @@ Partial Public Class MainWindow
                 Else
                     Cursor = Cursors.ScrollAll
                     ' The tumble axis lies perpendicular to the drag on screen.
-                    anglez = New Vector3D(-adelta, delta, 0)
-                    axis = Vector3D.Multiply(anglez, m)
+                    viewAxis = New Vector3D(-adelta, delta, 0)
+                    axis = Vector3D.Multiply(viewAxis, m)
                     If axis.X = 0 AndAlso axis.Y = 0 AndAlso axis.Z = 0 Then Exit Sub
                     Dim q As New Quaternion(axis, -r * 180 / (Math.PI))
                     Dim qr As New QuaternionRotation3D(q)
