@@ -213,7 +213,6 @@ Partial Public Class MainWindow
     Private Function LoadAsciiSTL(ByRef FileName As String) As STLData()
         Dim r As StreamReader
         Dim d() As STLData
-        Dim color As Color
         Dim p As Integer
         Dim facetCount As Integer
         Dim n As Integer
@@ -222,7 +221,6 @@ Partial Public Class MainWindow
         Dim bitsLine() As String
 
         r = New StreamReader(FileName, True)
-        color = Color.FromArgb(255, 240, 240, 240)
 
         '   Allocate a big array to start with and we can trim it later
         ReDim d(10000)
@@ -291,7 +289,6 @@ Partial Public Class MainWindow
         'Trim the list
         ReDim Preserve d(facetCount)
 
-        n = d.Length
         Return d
     End Function
 
@@ -341,7 +338,6 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub SaveASTL(ByRef FileName As String)
-        Dim TriangleCount As Integer ' Tracks how many triangles we have written
         ' Number of decimal places values are rounded to before formatting.
         Dim DecimalPlaces As Integer = 6
         Dim w As StreamWriter
@@ -349,8 +345,6 @@ Partial Public Class MainWindow
         Dim x, y, z As Double
         Dim v As Vector3D
         Dim sx, sy, sz As String
-
-        Dim segments(2) As Integer
 
         w = New StreamWriter(FileName, False)
 
@@ -394,8 +388,6 @@ Partial Public Class MainWindow
             w.WriteLine("    endloop")
             w.WriteLine("  endfacet")
 
-            TriangleCount += 1
-
         Next
 
 
@@ -413,8 +405,6 @@ Partial Public Class MainWindow
         Dim byteLong(3) As Byte
         Dim byteSng(3) As Byte
 
-        Dim pointArray(2) As Point3D
-        Dim segments(2) As Integer
         Dim s As String
 
         ' Code page 1252 is single-byte, so each character written here is one byte in the file.
@@ -503,8 +493,7 @@ Partial Public Class MainWindow
         rec1.Arrange(New Rect(0, 0, rec1.Width, rec1.Height))
         rtb.Render(rec1)
 
-        'Create a new viewport based on the user viewport dimensions
-        Dim view3d As New Viewport3D
+        Dim view3d As Viewport3D
 
         ' view3d is the on-screen V3D itself, rendered at its current size; no Width or Height
         ' is set, so it keeps following the window.
@@ -595,7 +584,6 @@ Partial Public Class MainWindow
                 Next
             Next
 
-            mg = New MaterialGroup
             mg = CreateMaterial()
 
             With g3
@@ -644,7 +632,6 @@ Partial Public Class MainWindow
                 .TriangleIndices.Add(6)
             End With
 
-            mg = New MaterialGroup
             mg = CreateMaterial()
 
             With g3
@@ -889,9 +876,8 @@ Partial Public Class MainWindow
     Private Sub Track3D_MouseMove(sender As Object, e As Input.MouseEventArgs) Handles Track3DElement.MouseMove
         Dim p0, p As Point
         Dim delta, adelta, alpha As Double
-        Dim m, mat As Matrix3D
+        Dim m As Matrix3D
         Dim phi As Double
-        Dim t3dgroup As Transform3DGroup
         Dim axis As Vector3D
         Dim viewAxis As Vector3D
         Dim cTrack As Boolean
@@ -909,12 +895,10 @@ Partial Public Class MainWindow
         delta = p.X - mLastPos.X
         adelta = p.Y - mLastPos.Y
 
-        m = New Matrix3D
         m = Camera3D.Transform.Value
 
         alpha = 0
 
-        t3dgroup = New Transform3DGroup
         Dim t3d As New Transform3DGroup
 
 
